@@ -252,6 +252,7 @@ Public Class CMBusPacket
         Dim tStatus As Byte
 
         m_PacketPayload = payload
+        m_PacketMBUSAsByteArray = CUtils.HexStringToByteArray(payload)
 
         ' The array gets one slot more than the byte count. That last slot stays Nothing and marks
         ' the end of the data for GetNotEncryptBlock, and the tail loop below stops before it.
