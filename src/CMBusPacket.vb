@@ -1053,11 +1053,11 @@ Public Class CMBusPacket
             Dim dayPart = result(5) And &H1F
             Dim monthPart = result(6) And &HF
             ' These are floating divisions rounded by CInt. For example, a day byte whose top bits
-            ' are 0xA0 contributes 160 / 31 = 5, and a month byte whose top bits are 0x20
-            ' contributes (32 / 15 = 2) * 8 = 16, giving a year in century of 21.
+            ' are 0xA0 contributes 160 / 31 = 5, and a month byte whose high nibble (year bits 3 to
+            ' 6) is 0x30 contributes (48 / 15 = 3) * 8 = 24, giving a year in century of 29.
             Dim yearPart = CInt((result(4) And &HE0) / 31)
             Dim yearInCentury = CInt((result(5) And &HE0) / 31)
-            yearInCentury = yearInCentury + (CInt((result(6) And &HE0) / 15) * 8)
+            yearInCentury = yearInCentury + (CInt((result(6) And &HF0) / 15) * 8)
 
             yearPart = 1900 + (yearPart * 100) + yearInCentury
 
