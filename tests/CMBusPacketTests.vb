@@ -91,22 +91,15 @@ Public Class CMBusPacketTests
         Assert.Equal(0, p.Error_Field.ErrorCode)
     End Sub
 
-    <Fact>
-    Public Sub ReadMeasures_FawShort()
-        Dim p As New CMBusPacket(FawShort, "", Effective)
+    <Theory>
+    <InlineData(FawShort, "2026-12-16=54.321", 2)>
+    <InlineData(EvoShort, "2026-11-30=6.666 2026-12-16=7.777", 1)>
+    Public Sub ReadMeasures_FawAndRadioEvoShort_ReadCurrentValueAndError(hex As String, expected As String, code As Byte)
+        Dim p As New CMBusPacket(hex, "", Effective)
         Dim result As CMBusPacket.READ_MEASURE_RESULT
-        Assert.Equal("2026-12-16=54.321", Volumes(p, result))
+        Assert.Equal(expected, Volumes(p, result))
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, result)
-        AssertErrorTime(p, 2, 26, 12, 16, 0)
-    End Sub
-
-    <Fact>
-    Public Sub ReadMeasures_RadioEvoShort_ReadsCurrentAndPreviousMonthEnd()
-        Dim p As New CMBusPacket(EvoShort, "", Effective)
-        Dim result As CMBusPacket.READ_MEASURE_RESULT
-        Assert.Equal("2026-11-30=6.666 2026-12-16=7.777", Volumes(p, result))
-        Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, result)
-        AssertErrorTime(p, 1, 26, 12, 16, 0)
+        AssertErrorTime(p, code, 26, 12, 16, 0)
     End Sub
 
     <Fact>
