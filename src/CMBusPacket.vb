@@ -1483,6 +1483,7 @@ Public Class CMBusPacket
                         MeasureAsString = CUtils.ByteArrayToHexString({result(byteIndex + 4), result(byteIndex + 3), result(byteIndex + 2), result(byteIndex + 1)})
 
                         m_TotalVolume = MeasureAsStringToDouble(MeasureAsString, vifByte)
+                        m_ReadingDate = CurrentReadingDateTime
 
                         byteIndex = byteIndex + 5
                     Else

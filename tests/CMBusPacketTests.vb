@@ -124,6 +124,7 @@ Public Class CMBusPacketTests
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, p.ReadMeasures(list, Effective))
         Assert.Equal("2026-09-30=1200/0/0 2026-10-31=1300/0/0 2026-11-30=1400/0/0 2026-12-16=1500/0/0", Ss2(list))
         Assert.Equal(98.765, p.TotalVolume)
+        Assert.Equal(New Date(2026, 12, 16), p.ReadingDate)
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, New CMBusPacket(Ss2ColdFollowup, "", Effective).ReadMeasures(list, Effective))
         Assert.Equal("2026-09-30=1200/0/0 2026-10-31=1300/200/0 2026-11-30=1400/250/0 2026-12-16=1500/300/0", Ss2(list))
     End Sub
