@@ -630,10 +630,11 @@ Public Class CMBusPacket
                     Return READ_MEASURE_RESULT.ERROR_FORMAT_TELEGRAM
                 End If
 
-                ConvertValueOfMeasureFromSS2WMBUSFieldPacket(m_NotEncryptBlock, ListOfConsumptions, remoteReadingDate)
+                Dim convertResult = ConvertValueOfMeasureFromSS2WMBUSFieldPacket(m_NotEncryptBlock, ListOfConsumptions, remoteReadingDate)
                 If ListOfConsumptions.Count = 0 Then
                     Return READ_MEASURE_RESULT.ERROR_FORMAT_TELEGRAM
                 End If
+                If convertResult <> READ_MEASURE_RESULT.OK Then Return convertResult
             Catch e As Exception
                 Return READ_MEASURE_RESULT.EXCEPTION
             End Try
@@ -675,7 +676,8 @@ Public Class CMBusPacket
 
                 If Result IsNot Nothing Then
                     If Result(0) = MADDALENA_CORRECT_DECRYPTION_CODE AndAlso Result(1) = MADDALENA_CORRECT_DECRYPTION_CODE Then
-                        ConvertValueOfMeasureFromSS2WMBUSFieldPacket(Result, ListOfConsumptions, remoteReadingDate)
+                        Dim convertResult = ConvertValueOfMeasureFromSS2WMBUSFieldPacket(Result, ListOfConsumptions, remoteReadingDate)
+                        If convertResult <> READ_MEASURE_RESULT.OK Then Return convertResult
                     Else
                         Return READ_MEASURE_RESULT.ERROR_DECRYPT
                     End If
@@ -703,7 +705,8 @@ Public Class CMBusPacket
             If Me.M_Field(0) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(1) And Me.M_Field(1) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(0) And m_Header_M_Field(0) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(1) And m_Header_M_Field(1) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(0) Then
                 ExtractMeasuresFromMadRadioEVOLongTelegram(result, ListOfConsumptions)
             Else
-                ExtractLastFifteenMonthsFromFAWLongTelegram(result, True, ListOfConsumptions)
+                ' A failed parse is thrown, so ReadMeasures reports EXCEPTION and not a partial list.
+                If ExtractLastFifteenMonthsFromFAWLongTelegram(result, True, ListOfConsumptions) <> READ_MEASURE_RESULT.OK Then Throw New FormatException(ReadMeasureResultAsString(READ_MEASURE_RESULT.ERROR_FORMAT_TELEGRAM))
             End If
         Else
             If Me.M_Field(0) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(1) And Me.M_Field(1) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(0) And m_Header_M_Field(0) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(1) And m_Header_M_Field(1) = MBUS_MAD_EVO_IDENTIFICATOR_BYTE(0) Then
@@ -1263,9 +1266,7 @@ Public Class CMBusPacket
         Dim VIFByte As MBUS_VIF_EUM
 
         If Not m_ShortTelegram Then
-            ' This method returns OK on every path, so callers judge the outcome by the list
-            ' contents.
-            ExtractLastFifteenMonthsFromSS2HotMeterLongTelegram(result, ListOfConsumptions, remoteReadingDate)
+            Return ExtractLastFifteenMonthsFromSS2HotMeterLongTelegram(result, ListOfConsumptions, remoteReadingDate)
         Else
             Dim CurrentDateTime As Date = Date.Today
             Dim measureAsFSSsetOfDoubles As CMaddalenaSS2Measures

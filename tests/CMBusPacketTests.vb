@@ -89,6 +89,8 @@ Public Class CMBusPacketTests
         Assert.EndsWith(" 2027-01-31=98 2027-02-28=99", text)
         Assert.Equal(15, text.Split(" "c).Length)
         Assert.Equal(0, p.Error_Field.ErrorCode)
+        Assert.Equal("", Volumes(New CMBusPacket(FawLongGen2.Substring(0, 200), "", Effective), result))
+        Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.EXCEPTION, result)
     End Sub
 
     <Theory>
@@ -127,6 +129,7 @@ Public Class CMBusPacketTests
         Assert.Equal(New Date(2026, 12, 16), p.ReadingDate)
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, New CMBusPacket(Ss2ColdFollowup, "", Effective).ReadMeasures(list, Effective))
         Assert.Equal("2026-09-30=1200/0/0 2026-10-31=1300/200/0 2026-11-30=1400/250/0 2026-12-16=1500/300/0", Ss2(list))
+        Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.EXCEPTION, New CMBusPacket(Ss2Long.Replace("01FD17", "02FD17"), "", Effective).ReadMeasures(New SS2List, Effective))
     End Sub
 
     <Fact>

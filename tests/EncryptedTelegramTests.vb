@@ -50,6 +50,8 @@ Public Class EncryptedTelegramTests
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.ERROR_DECRYPT, New CMBusPacket(Ss2ShortAes, AesKey.Replace("0F", "FF"), Effective).ReadMeasures(list, Effective))
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.EXCEPTION, New CMBusPacket(Ss2ShortAes, "zz", Effective).ReadMeasures(list, Effective))
         Assert.Empty(list)
+        ' The SS2 long telegram with 02 in place of the 01 that opens its error record.
+        Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.EXCEPTION, New CMBusPacket(Ss2LongCi72AesBadErrorRecord, AesKey, Effective).ReadMeasures(list, Effective))
     End Sub
 
 End Class
