@@ -750,7 +750,8 @@ Public Class CMBusPacket
 
     ''' <summary>
     ''' The input is 8 hex digits, most significant first. Volume VIFs divide by 1000, 100 or 10,
-    ''' and energy VIFs multiply by 1, 10, 100 or 0.1, so each group lands on one common scale. For
+    ''' and energy VIFs multiply by 1, 10, 100 or 0.1, so each group lands on one common scale. GJ
+    ''' VIFs are scaled to GJ and converted at 277.7777 per GJ onto that energy scale. For
     ''' example "00002710" = 10000 gives 10.0 for L and 100000 for MWH_0_01. Any VIF not listed
     ''' returns the raw count.
     ''' </summary>
@@ -770,8 +771,12 @@ Public Class CMBusPacket
                 Return (Convert.ToUInt32(valueOfMeasureAsString, 16)) * 100
             Case MBUS_VIF_EUM.KWH_0_1
                 Return (Convert.ToUInt64(valueOfMeasureAsString, 16) * 0.1)
-            Case MBUS_VIF_EUM.GJ_0_001, MBUS_VIF_EUM.GJ_0_01, MBUS_VIF_EUM.GJ_0_1
-                Return Convert.ToDouble(valueOfMeasureAsString) * 277.7777
+            Case MBUS_VIF_EUM.GJ_0_001
+                Return Convert.ToUInt64(valueOfMeasureAsString, 16) / 1000 * 277.7777
+            Case MBUS_VIF_EUM.GJ_0_01
+                Return Convert.ToUInt64(valueOfMeasureAsString, 16) / 100 * 277.7777
+            Case MBUS_VIF_EUM.GJ_0_1
+                Return Convert.ToUInt64(valueOfMeasureAsString, 16) / 10 * 277.7777
             Case Else
                 Return Convert.ToUInt64(valueOfMeasureAsString, 16)
         End Select

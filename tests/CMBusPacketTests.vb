@@ -146,6 +146,10 @@ Public Class CMBusPacketTests
         Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, p.ReadMeasures(list, Effective))
         Assert.Equal("2026-12-16=2500/450/4.321", Ss2(list))
         AssertErrorTime(p, 3, 26, 12, 16, 0)
+        list.Clear()
+        Assert.Equal(CMBusPacket.READ_MEASURE_RESULT.OK, New CMBusPacket(Ss2Short.Replace("0406C4", "040EC4").Replace("841006", "84100F"), "", Effective).ReadMeasures(list, Effective))
+        Assert.Equal(694.44425, list.Values(0).HeatEnergy, 5)
+        Assert.Equal(1249.99965, list.Values(0).ColdEnergy, 5)
     End Sub
 
     <Fact>
