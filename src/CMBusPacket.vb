@@ -813,14 +813,14 @@ Public Class CMBusPacket
         ' ReadMeasures and reported there as EXCEPTION.
         LastPeriodConsumptions.Add(CurrentDateTime, valueOfMeasure)
 
-        ' The month-end key is the last day of the previous month, with February always 28.
-        DueDateTime = CurrentReadingDateTime.AddMonths(-1)
+        ' The month-end key is the last day of the previous month.
+        DueDateTime = CurrentDateTime.AddMonths(-1)
         Dim dayInMonth = 0
         Select Case DueDateTime.Month
             Case 1, 3, 5, 7, 8, 10, 12
                 dayInMonth = 31
             Case 2
-                dayInMonth = 28
+                dayInMonth = Date.DaysInMonth(DueDateTime.Year, 2)
             Case 4, 6, 9, 11
                 dayInMonth = 30
         End Select
@@ -900,7 +900,7 @@ Public Class CMBusPacket
                 Case 1, 3, 5, 7, 8, 10, 12
                     dayInMonth = 31
                 Case 2
-                    dayInMonth = 28
+                    dayInMonth = Date.DaysInMonth(DueDateTime.Year, 2)
                 Case 4, 6, 9, 11
                     dayInMonth = 30
             End Select
@@ -960,7 +960,7 @@ Public Class CMBusPacket
                     Case 1, 3, 5, 7, 8, 10, 12 ' Jan, Mar, May, Jul, Aug, Oct, Dec
                         NbDating = 31
                     Case 2
-                        NbDating = 28
+                        NbDating = Date.DaysInMonth(Year, 2)
                     Case 4, 6, 9, 11 ' Apr, Jun, Sep, Nov
                         NbDating = 30
                 End Select
@@ -1063,7 +1063,8 @@ Public Class CMBusPacket
             ' These are floating divisions rounded by CInt. For example, a day byte whose top bits
             ' are 0xA0 contributes 160 / 31 = 5, and a month byte whose high nibble (year bits 3 to
             ' 6) is 0x30 contributes (48 / 15 = 3) * 8 = 24, giving a year in century of 29.
-            Dim yearPart = CInt((result(4) And &HE0) / 31)
+            ' The hour byte holds the hundred-year in bits 5 and 6; bit 7 is the summer-time flag.
+            Dim yearPart = CInt((result(4) And &H60) / 31)
             Dim yearInCentury = CInt((result(5) And &HE0) / 31)
             yearInCentury = yearInCentury + (CInt((result(6) And &HF0) / 15) * 8)
 
@@ -1523,8 +1524,7 @@ Public Class CMBusPacket
 
                     ' AddDays(-Day) moves to the last day of the previous month and keeps the time
                     ' of day. A reading on 15 March becomes the last day of February (29 in a leap
-                    ' year), then 31 January. The fixed 28 used for February elsewhere can
-                    ' therefore give different keys.
+                    ' year), then 31 January.
                     CurrentReadingDateTime = CurrentReadingDateTime.AddDays(-CurrentReadingDateTime.Day)
 
                     If (m_Status And &H3) = 0 Then

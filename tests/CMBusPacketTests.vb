@@ -96,6 +96,7 @@ Public Class CMBusPacketTests
     <Theory>
     <InlineData(FawShort, "2026-12-16=54.321", 2)>
     <InlineData(EvoShort, "2026-11-30=6.666 2026-12-16=7.777", 1)>
+    <InlineData("2044C5147856341203077A012000002F2F046D1EAA503C041331D4000000000002", "2026-12-16=54.321", 2)>
     Public Sub ReadMeasures_FawAndRadioEvoShort_ReadCurrentValueAndError(hex As String, expected As String, code As Byte)
         Dim p As New CMBusPacket(hex, "", Effective)
         Dim result As CMBusPacket.READ_MEASURE_RESULT
