@@ -336,12 +336,11 @@ Public Class CMBusPacket
 
         ' Loop through the array, with messageId being our counter.
         For messageId As Integer = dataStartIndex To m_PacketMBUSAsStringArray.Length - 2
-            dataBytes(dataIndex) = m_PacketMBUSAsStringArray(messageId)
+            dataBytes(dataIndex) = m_PacketMBUSAsStringArray(messageId).ToUpper
             dataIndex = dataIndex + 1
         Next
 
-        ' The hex text is compared literally, so these four tail bytes must arrive in upper case
-        ' to match.
+        ' The tail bytes were copied in upper case, so lower-case hex text matches too.
         If dataBytes(0) = "03" AndAlso dataBytes(1) = "FD" AndAlso dataBytes(2) = "0C" AndAlso dataBytes(3) = "05" Then
 
             ' For SS_RR_S3 telegrams, a zero low nibble in tail byte 9 marks the telegram as

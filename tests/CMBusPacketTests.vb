@@ -65,6 +65,7 @@ Public Class CMBusPacketTests
         Assert.True(New CMBusPacket(S3Heat.Substring(0, S3Heat.Length - 4) & "0021", "", Effective).IsShortTelegram)
         Assert.Equal(CMBusPacket.SS_RR_S3_TELEGRAM_TYPOLOGY.COLD, New CMBusPacket(S3Cold, "", Effective).SS_RR_S3_TelegramTypology)
         Assert.Equal(0, New CMBusPacket(Ss2Long, "", Effective).SS_RR_S3_Type)
+        Assert.Equal(5, New CMBusPacket(S3Heat.ToLower(), "", Effective).SS_RR_S3_Type)
     End Sub
 
     <Fact>
