@@ -401,10 +401,10 @@ Public Class CUtils
     Public Shared Function StringToUpperSimpleChars(ByVal str As String) As String
 
         Dim newStr As New List(Of Byte)
-        For Each c As Byte In Encoding.UTF32.GetBytes(str.ToUpper)
-            ' Keeps only space, 0-9 and A-Z. The zero padding bytes of each UTF-32 character fall
-            ' outside these ranges and are dropped.
-            If (c = 32) OrElse (c > 47 AndAlso c < 58) OrElse (c > 64 AndAlso c < 91) Then newStr.Add(c)
+        For Each c As Integer In str.ToUpper.Select(Function(ch) AscW(ch))
+            ' Keeps only space, 0-9 and A-Z, judged on whole characters, so any other character is
+            ' dropped.
+            If (c = 32) OrElse (c > 47 AndAlso c < 58) OrElse (c > 64 AndAlso c < 91) Then newStr.Add(CByte(c))
         Next
 
         Dim strReturn As String = String.Empty
@@ -490,13 +490,16 @@ Public Class CUtils
         If String.IsNullOrEmpty(inHcaFwAsString) Then
             resultVersion = Nothing
         Else
-            Dim versioneAsString() As String
+            Dim versioneAsString As RegularExpressions.Match
 
-            ' Only single-digit parts fit the first five characters, as in "1.2.3". A string
-            ' shorter than five characters throws. A wider part such as "1.10.2" leaves an empty
-            ' third field, and CInt throws on it.
-            versioneAsString = inHcaFwAsString.Substring(0, 5).Split("."c)
-            resultVersion = New Version(CInt(versioneAsString(0) & ""), CInt(versioneAsString(1) & ""), CInt(versioneAsString(2) & ""))
+            ' The version is the leading "n.n.n", with parts of any width, as in "1.10.2". A string
+            ' that does not open with it gives Nothing.
+            versioneAsString = RegularExpressions.Regex.Match(inHcaFwAsString, "^([0-9]+)\.([0-9]+)\.([0-9]+)")
+            If versioneAsString.Success Then
+                resultVersion = New Version(CInt(versioneAsString.Groups(1).Value), CInt(versioneAsString.Groups(2).Value), CInt(versioneAsString.Groups(3).Value))
+            Else
+                resultVersion = Nothing
+            End If
         End If
 
         Return resultVersion

@@ -58,6 +58,8 @@ Public Class CUtilsTests
     Public Sub GetHCAFwAsVersionObjectByInstallationDataString_ReadsFirstFiveCharacters()
         Assert.Equal(New Version(1, 2, 3), CUtils.GetHCAFwAsVersionObjectByInstallationDataString("1.2.3 build 7"))
         Assert.Null(CUtils.GetHCAFwAsVersionObjectByInstallationDataString(""))
+        Assert.Equal(New Version(1, 10, 2), CUtils.GetHCAFwAsVersionObjectByInstallationDataString("1.10.2"))
+        Assert.Null(CUtils.GetHCAFwAsVersionObjectByInstallationDataString("1.2"))
     End Sub
 
     <Fact>
