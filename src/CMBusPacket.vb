@@ -9,7 +9,7 @@ Public Class CMBusPacket
     Public Shared MBUS_FAW_IDENTIFICATOR_BYTES As Byte() = {&HC5, &H14}
     ''' <summary>
     ''' This constant is stored in the opposite byte order to the wire bytes 2 and 3, which is why
-    ''' 638 compares element 1 with byte 2.
+    ''' the RadioEVO checks compare element 1 with byte 2.
     ''' </summary>
     Public Shared MBUS_MAD_EVO_IDENTIFICATOR_BYTE As Byte() = {&H34, &H24}
 
@@ -945,8 +945,8 @@ Public Class CMBusPacket
 
             ' Each of the 15 records is 7 bytes: two skipped bytes, the VIF, then a 4-byte
             ' little-endian value. Record 1 has its VIF at 18 and its value at 19-22. After 15
-            ' records byteIndex is 16 + 15 * 7 = 121, the same offset the date block at 849 is
-            ' read from.
+            ' records byteIndex is 16 + 15 * 7 = 121, the same offset the date block above is read
+            ' from.
             For i As Integer = 1 To NUMBER_of_END_MONTHS
                 'Current date is the DueDate of reading
                 Dim DueDateTime = RadioEVOFawReadingDate.AddMonths(-i)
@@ -1547,7 +1547,7 @@ Public Class CMBusPacket
                 End While
             Else
                 ' A HEAT block must start with DIF 04. A COLD block must start with 84, which
-                ' carries one DIFE byte; that byte is skipped at 1413.
+                ' carries one DIFE byte; that byte is skipped just below.
                 If ((m_SS_RR_S3_TelegramTypology = SS_RR_S3_TELEGRAM_TYPOLOGY.HEAT And Not result(byteIndex) = &H4) Or (m_SS_RR_S3_TelegramTypology = SS_RR_S3_TELEGRAM_TYPOLOGY.COLD And Not result(byteIndex) = &H84)) Then
                     Return READ_MEASURE_RESULT.EXCEPTION
                 End If
