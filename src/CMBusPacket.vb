@@ -396,15 +396,12 @@ Public Class CMBusPacket
     Private m_ReadingDate As Date
     Private m_FawCurrentReadingDate As Date
     Private m_ShortTelegram As Boolean
+    Public MADDALENA_ENCRYPTION_CODE As Byte = 5
     ''' <summary>
     ''' 47 is 0x2F, the byte value that must open decrypted data.
     ''' </summary>
-    Public MADDALENA_ENCRYPTION_CODE As Byte = 5
     Public MADDALENA_CORRECT_DECRYPTION_CODE As Byte = 47
     Public MADDALENA_INDEX_STARTING_PACKET_ENCRYPTED As UInt16 = 23
-    ''' <summary>
-    ''' Also used as the byte index 15 in the offset calculations.
-    ''' </summary>
     Private Const NUMBER_of_END_MONTHS As Integer = 15
     Private m_SS_RR_S3_Type As Integer
     Private m_SS_RR_S3_Variant As Integer
@@ -497,9 +494,8 @@ Public Class CMBusPacket
 
         CI_OffsetDisplacement = GetOffsetDisplacement()
 
-        ' NUMBER_of_END_MONTHS serves as byte index 15 here. Encrypted data starts at byte 15, or
-        ' 23 with the 8-byte header.
-        initialIndex = CI_OffsetDisplacement + NUMBER_of_END_MONTHS
+        ' Encrypted data starts at byte 15, or 23 with the 8-byte header.
+        initialIndex = CI_OffsetDisplacement + 15
 
         For i As Integer = 0 To m_NumberOfBlockOfBytesToDecrypt - 1
             aesBlock(i) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(initialIndex + i).ToUpper).Value(0)
@@ -514,7 +510,7 @@ Public Class CMBusPacket
         Dim startPosition As Integer
         Dim notEncryptBlock As Byte()
 
-        startPosition = NUMBER_of_END_MONTHS + GetOffsetDisplacement()
+        startPosition = 15 + GetOffsetDisplacement()
 
         notEncryptBlock = Nothing
 
@@ -568,7 +564,7 @@ Public Class CMBusPacket
                 If String.IsNullOrEmpty(m_AESKeyMBUS) Then
                     If GetOffsetDisplacement() = 8 Then
                         'Used by Custom Maddalena for radio
-                        m_M_Field(0) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(NUMBER_of_END_MONTHS).ToUpper).Value(0)
+                        m_M_Field(0) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(15).ToUpper).Value(0)
                         m_M_Field(1) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(16).ToUpper).Value(0)
                     End If
 
@@ -579,7 +575,7 @@ Public Class CMBusPacket
                     If GetOffsetDisplacement() = 8 Then
                         'Used by Custom Maddalena for radio
                         If IsPacketMBUSAsArrayOfString Then
-                            m_M_Field(0) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(NUMBER_of_END_MONTHS).ToUpper).Value(0)
+                            m_M_Field(0) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(15).ToUpper).Value(0)
                             m_M_Field(1) = SoapHexBinary.Parse(m_PacketMBUSAsStringArray(16).ToUpper).Value(0)
                         End If
                     End If
@@ -653,7 +649,7 @@ Public Class CMBusPacket
                 If String.IsNullOrEmpty(m_AESKeyMBUS) Then
                     If GetOffsetDisplacement() = 8 Then
                         'Used by Custom Maddalena for radio
-                        m_M_Field(0) = m_PacketMBUSAsByteArray(NUMBER_of_END_MONTHS)
+                        m_M_Field(0) = m_PacketMBUSAsByteArray(15)
                         m_M_Field(1) = m_PacketMBUSAsByteArray(16)
                     End If
 
@@ -663,7 +659,7 @@ Public Class CMBusPacket
                     mListOfAESKey = New List(Of Byte())
                     If GetOffsetDisplacement() = 8 Then
                         'Used by Custom Maddalena for radio
-                        m_M_Field(0) = m_PacketMBUSAsByteArray(NUMBER_of_END_MONTHS)
+                        m_M_Field(0) = m_PacketMBUSAsByteArray(15)
                         m_M_Field(1) = m_PacketMBUSAsByteArray(16)
                     End If
 
@@ -785,7 +781,7 @@ Public Class CMBusPacket
         Dim MeasureAsString As String = ""
         Dim valueOfMeasure As Double = 0.0
 
-        If result(0) <> 47 Then
+        If result(0) <> MADDALENA_CORRECT_DECRYPTION_CODE Then
             Return False
         End If
 
@@ -849,7 +845,7 @@ Public Class CMBusPacket
         Dim MeasureAsString As String = ""
         Dim valueOfMeasure As Double = 0.0
 
-        If result(0) <> 47 Then
+        If result(0) <> MADDALENA_CORRECT_DECRYPTION_CODE Then
             Return False
         End If
 
@@ -921,7 +917,7 @@ Public Class CMBusPacket
 
             ' The error byte is at index 15. Its timestamp comes from the effective remote reading
             ' date, not from the telegram.
-            m_Error_Field.ErrorCode = result(NUMBER_of_END_MONTHS)
+            m_Error_Field.ErrorCode = result(15)
             If m_Error_Field.ErrorCode <> 0 Then
                 m_Error_Field.stTime.Year = CInt(m_EffectiveDateOfRemoteReading.Year.ToString.Substring(2, 2))
                 m_Error_Field.stTime.Month = m_EffectiveDateOfRemoteReading.Month
