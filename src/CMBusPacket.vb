@@ -334,9 +334,8 @@ Public Class CMBusPacket
 
         Dim dataIndex As Integer = 0
 
-        ' Loop through the array, with messageId being our counter.
-        For messageId As Integer = dataStartIndex To m_PacketMBUSAsStringArray.Length - 2
-            dataBytes(dataIndex) = m_PacketMBUSAsStringArray(messageId).ToUpper
+        For packetIndex As Integer = dataStartIndex To m_PacketMBUSAsStringArray.Length - 2
+            dataBytes(dataIndex) = m_PacketMBUSAsStringArray(packetIndex).ToUpper
             dataIndex = dataIndex + 1
         Next
 
@@ -438,19 +437,19 @@ Public Class CMBusPacket
     End Function
 
     Private Function GetEncriptionType(index As UInt16, verbose As Boolean) As ENCRIPTION_TYPE
-        Dim bits As Char() = Nothing
+        Dim hexDigits As Char() = Nothing
 
         If Not verbose Then
-            bits = m_PacketMBUSAsStringArray(index).ToCharArray
+            hexDigits = m_PacketMBUSAsStringArray(index).ToCharArray
         Else
-            ' The low nibble is formatted as two digits, so 0x05 gives "05" and bits(1) is "5",
-            ' matching the non-verbose branch.
-            bits = (m_PacketMBUSAsByteArray(index) And &HF).ToString("X2").ToCharArray
+            ' The low nibble is formatted as two digits, so 0x05 gives "05" and hexDigits(1) is
+            ' "5", matching the non-verbose branch.
+            hexDigits = (m_PacketMBUSAsByteArray(index) And &HF).ToString("X2").ToCharArray
         End If
 
-        If bits(1) = "5" Then
+        If hexDigits(1) = "5" Then
             Return ENCRIPTION_TYPE.AES_128
-        ElseIf bits(1) = "6" Then
+        ElseIf hexDigits(1) = "6" Then
             Return ENCRIPTION_TYPE.CBC_PSK
         Else
             Return ENCRIPTION_TYPE.NO_ENCRIPTION
@@ -950,17 +949,17 @@ Public Class CMBusPacket
                 Month = DueDateTime.Month
                 Dim Year As Integer
                 Year = DueDateTime.Year
-                Dim NbDating As Integer = 1
+                Dim dayInMonth As Integer = 1
                 Select Case Month
                     Case 1, 3, 5, 7, 8, 10, 12 ' Jan, Mar, May, Jul, Aug, Oct, Dec
-                        NbDating = 31
+                        dayInMonth = 31
                     Case 2
-                        NbDating = Date.DaysInMonth(Year, 2)
+                        dayInMonth = Date.DaysInMonth(Year, 2)
                     Case 4, 6, 9, 11 ' Apr, Jun, Sep, Nov
-                        NbDating = 30
+                        dayInMonth = 30
                 End Select
 
-                Dim CurrentDueReadingDate = New Date(Year, Month, NbDating)
+                Dim CurrentDueReadingDate = New Date(Year, Month, dayInMonth)
 
                 byteIndex = byteIndex + 2
 
@@ -1270,9 +1269,9 @@ Public Class CMBusPacket
             Return ExtractLastFifteenMonthsFromSS2HotMeterLongTelegram(result, ListOfConsumptions, remoteReadingDate)
         Else
             Dim CurrentDateTime As Date = Date.Today
-            Dim measureAsFSSsetOfDoubles As CMaddalenaSS2Measures
+            Dim measures As CMaddalenaSS2Measures
 
-            measureAsFSSsetOfDoubles = New CMaddalenaSS2Measures
+            measures = New CMaddalenaSS2Measures
             'FORMATO: VIF(7Ah) 	+ CI (72h)	+	RD(4Bh)
             If Me.CI_Field = CI_FIELD_TYPE.CI_7A Then
                 Dim byteIndex As Integer
@@ -1313,7 +1312,7 @@ Public Class CMBusPacket
                         MeasureAsString = CUtils.ByteArrayToHexString({result(byteIndex + 4), result(byteIndex + 3), result(byteIndex + 2), result(byteIndex + 1)})
 
                         valueOfMeasureCold = MeasureAsStringToDouble(MeasureAsString, VIFByte)
-                        measureAsFSSsetOfDoubles.ColdEnergy = valueOfMeasureCold
+                        measures.ColdEnergy = valueOfMeasureCold
                         byteIndex = byteIndex + 5
                     End If
 
@@ -1339,7 +1338,7 @@ Public Class CMBusPacket
                         End If
                     End If
 
-                    measureAsFSSsetOfDoubles.HeatEnergy = valueOfMeasureHeat
+                    measures.HeatEnergy = valueOfMeasureHeat
 
 
                 End If
@@ -1353,12 +1352,12 @@ Public Class CMBusPacket
                     MeasureAsString = CUtils.ByteArrayToHexString({result(byteIndex + 4), result(byteIndex + 3), result(byteIndex + 2), result(byteIndex + 1)})
 
                     m_TotalVolume = MeasureAsStringToDouble(MeasureAsString, VIFByte)
-                    measureAsFSSsetOfDoubles.TotalVolume = m_TotalVolume
+                    measures.TotalVolume = m_TotalVolume
 
                 End If
                 ' This guard keeps a repeated date from making Add throw.
                 If Not ListOfConsumptions.ContainsKey(CurrentDateTime) Then
-                    ListOfConsumptions.Add(CurrentDateTime, measureAsFSSsetOfDoubles)
+                    ListOfConsumptions.Add(CurrentDateTime, measures)
                 End If
 
             End If
@@ -1426,17 +1425,17 @@ Public Class CMBusPacket
                     If LastPeriodConsumptions.Count > 0 Then
                         LastPeriodConsumptions.Last.Value.HeatEnergy = currentMeasureValue
                     Else
-                        Dim measureList = New CMaddalenaSS2Measures
-                        measureList.HeatEnergy = currentMeasureValue
-                        LastPeriodConsumptions.Add(CurrentReadingDateTime, measureList)
+                        Dim heatMeasure = New CMaddalenaSS2Measures
+                        heatMeasure.HeatEnergy = currentMeasureValue
+                        LastPeriodConsumptions.Add(CurrentReadingDateTime, heatMeasure)
                     End If
                 ElseIf (m_Status And &H3) = &H1 Then
                     If LastPeriodConsumptions.Count > 0 Then
                         LastPeriodConsumptions.Last.Value.ColdEnergy = currentMeasureValue
                     Else
-                        Dim measureList = New CMaddalenaSS2Measures
-                        measureList.ColdEnergy = currentMeasureValue
-                        LastPeriodConsumptions.Add(CurrentReadingDateTime, measureList)
+                        Dim coldMeasure = New CMaddalenaSS2Measures
+                        coldMeasure.ColdEnergy = currentMeasureValue
+                        LastPeriodConsumptions.Add(CurrentReadingDateTime, coldMeasure)
                     End If
                 End If
 

@@ -490,13 +490,13 @@ Public Class CUtils
         If String.IsNullOrEmpty(inHcaFwAsString) Then
             resultVersion = Nothing
         Else
-            Dim versioneAsString As RegularExpressions.Match
+            Dim versionMatch As RegularExpressions.Match
 
             ' The version is the leading "n.n.n", with parts of any width, as in "1.10.2". A string
             ' that does not open with it gives Nothing.
-            versioneAsString = RegularExpressions.Regex.Match(inHcaFwAsString, "^([0-9]+)\.([0-9]+)\.([0-9]+)")
-            If versioneAsString.Success Then
-                resultVersion = New Version(CInt(versioneAsString.Groups(1).Value), CInt(versioneAsString.Groups(2).Value), CInt(versioneAsString.Groups(3).Value))
+            versionMatch = RegularExpressions.Regex.Match(inHcaFwAsString, "^([0-9]+)\.([0-9]+)\.([0-9]+)")
+            If versionMatch.Success Then
+                resultVersion = New Version(CInt(versionMatch.Groups(1).Value), CInt(versionMatch.Groups(2).Value), CInt(versionMatch.Groups(3).Value))
             Else
                 resultVersion = Nothing
             End If
@@ -528,11 +528,11 @@ Public Class CUtils
 
             ' Day is packed in bits 0-4, month in bits 5-8 and year since 2000 in bits 9-15. For
             ' example 0x2C,0x21 gives word 11297, which is day 1, month 1, year 22, so 2022-01-01.
-            Dim [double] As Int32 = (CUShort(msb) << 8) Or lsb
+            Dim word As Int32 = (CUShort(msb) << 8) Or lsb
 
-            Dim day As Byte = CByte([double] And 31) ' 0000 0000 0001 1111
-            Dim month As Byte = CByte(([double] >> 5) And 15) ' 0000 0000 0000 1111
-            Dim year As Byte = CByte(([double] >> 9) And 127) ' 0000 0000 0111 1111
+            Dim day As Byte = CByte(word And 31) ' 0000 0000 0001 1111
+            Dim month As Byte = CByte((word >> 5) And 15) ' 0000 0000 0000 1111
+            Dim year As Byte = CByte((word >> 9) And 127) ' 0000 0000 0111 1111
 
             ' A zero or out-of-range day or month makes the Date constructor throw, so the caller
             ' gets Date.MinValue instead.

@@ -55,7 +55,7 @@ Public Class CUtilsTests
     End Sub
 
     <Fact>
-    Public Sub GetHCAFwAsVersionObjectByInstallationDataString_ReadsFirstFiveCharacters()
+    Public Sub GetHCAFwAsVersionObjectByInstallationDataString_ReadsLeadingVersion()
         Assert.Equal(New Version(1, 2, 3), CUtils.GetHCAFwAsVersionObjectByInstallationDataString("1.2.3 build 7"))
         Assert.Null(CUtils.GetHCAFwAsVersionObjectByInstallationDataString(""))
         Assert.Equal(New Version(1, 10, 2), CUtils.GetHCAFwAsVersionObjectByInstallationDataString("1.10.2"))
