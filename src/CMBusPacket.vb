@@ -361,7 +361,7 @@ Public Class CMBusPacket
             ' The high hex digit of tail byte 10 is the telegram total and the low nibble is the
             ' typology. For example "21" gives 2 telegrams of type HEAT. A letter in the high
             ' digit makes CInt throw out of the constructor.
-            m_SS_RR_S3_TotalAmountOfTelegrams = CInt(dataBytes(10).ToCharArray(0, 1)(0).ToString())
+            m_SS_RR_S3_TotalAmountOfTelegrams = CInt(dataBytes(10).Substring(0, 1))
 
         End If
 
@@ -945,10 +945,8 @@ Public Class CMBusPacket
             For i As Integer = 1 To NUMBER_of_END_MONTHS
                 'Current date is the DueDate of reading
                 Dim DueDateTime = RadioEVOFawReadingDate.AddMonths(-i)
-                Dim Month As New Integer
-                Month = DueDateTime.Month
-                Dim Year As Integer
-                Year = DueDateTime.Year
+                Dim Month As Integer = DueDateTime.Month
+                Dim Year As Integer = DueDateTime.Year
                 Dim dayInMonth As Integer = 1
                 Select Case Month
                     Case 1, 3, 5, 7, 8, 10, 12 ' Jan, Mar, May, Jul, Aug, Oct, Dec
@@ -965,25 +963,9 @@ Public Class CMBusPacket
 
                 Dim vifByte = result(byteIndex)
 
-                byteIndex = byteIndex + 1
+                MeasureAsString = CUtils.ByteArrayToHexString({result(byteIndex + 4), result(byteIndex + 3), result(byteIndex + 2), result(byteIndex + 1)})
 
-                Dim startPosConsuption0 As Integer = byteIndex
-
-                byteIndex = byteIndex + 1
-
-                Dim startPosConsuption1 As Integer = byteIndex
-
-                byteIndex = byteIndex + 1
-
-                Dim startPosConsuption2 As Integer = byteIndex
-
-                byteIndex = byteIndex + 1
-
-                Dim startPosConsuption3 As Integer = byteIndex
-
-                byteIndex = byteIndex + 1
-
-                MeasureAsString = CUtils.ByteArrayToHexString({result(startPosConsuption3), result(startPosConsuption2), result(startPosConsuption1), result(startPosConsuption0)})
+                byteIndex = byteIndex + 5
 
                 valueOfMeasure = MeasureAsStringToDouble(MeasureAsString, vifByte)
                 LastPeriodConsumptions.Add(CurrentDueReadingDate, valueOfMeasure)
@@ -1121,7 +1103,7 @@ Public Class CMBusPacket
 
                 m_Error_Field.ErrorCode = result(byteIndex)
                 If m_Error_Field.ErrorCode <> 0 Then
-                    m_Error_Field.stTime.Year = CInt(CurrentReadingDateTime.Year - 2000)
+                    m_Error_Field.stTime.Year = CurrentReadingDateTime.Year - 2000
                     m_Error_Field.stTime.Month = CurrentReadingDateTime.Month
                     m_Error_Field.stTime.Day = CurrentReadingDateTime.Day
                     m_Error_Field.stTime.Hour = CurrentReadingDateTime.Hour
@@ -1327,7 +1309,7 @@ Public Class CMBusPacket
 
                             m_Error_Field.ErrorCode = result(byteIndex)
                             If m_Error_Field.ErrorCode <> 0 Then
-                                m_Error_Field.stTime.Year = CInt(CurrentDateTime.Year - 2000)
+                                m_Error_Field.stTime.Year = CurrentDateTime.Year - 2000
                                 m_Error_Field.stTime.Month = CurrentDateTime.Month
                                 m_Error_Field.stTime.Day = CurrentDateTime.Day
                                 m_Error_Field.stTime.Hour = CurrentDateTime.Hour
@@ -1457,7 +1439,7 @@ Public Class CMBusPacket
 
                         m_Error_Field.ErrorCode = result(byteIndex)
                         If m_Error_Field.ErrorCode <> 0 Then
-                            m_Error_Field.stTime.Year = CInt(CurrentReadingDateTime.Year - 2000)
+                            m_Error_Field.stTime.Year = CurrentReadingDateTime.Year - 2000
                             m_Error_Field.stTime.Month = CurrentReadingDateTime.Month
                             m_Error_Field.stTime.Day = CurrentReadingDateTime.Day
                             m_Error_Field.stTime.Hour = CurrentReadingDateTime.Hour
@@ -1603,7 +1585,7 @@ Public Class CMBusPacket
 
                             m_Error_Field.ErrorCode = result(byteIndex)
                             If m_Error_Field.ErrorCode <> 0 Then
-                                m_Error_Field.stTime.Year = CInt(CurrentReadingDateTime.Year - 2000)
+                                m_Error_Field.stTime.Year = CurrentReadingDateTime.Year - 2000
                                 m_Error_Field.stTime.Month = CurrentReadingDateTime.Month
                                 m_Error_Field.stTime.Day = CurrentReadingDateTime.Day
                                 m_Error_Field.stTime.Hour = CurrentReadingDateTime.Hour
