@@ -511,8 +511,6 @@ Public Class CMBusPacket
 
         startPosition = 15 + GetOffsetDisplacement()
 
-        notEncryptBlock = Nothing
-
         ' The array is one element larger than the bytes remaining. The loop stops at the trailing
         ' Nothing slot, leaving the unused elements at 0.
         ReDim notEncryptBlock(m_PacketMBUSAsStringArray.Length - startPosition)

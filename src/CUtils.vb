@@ -137,7 +137,7 @@ Public Class CUtils
     ''' <remarks></remarks>
     Public Shared Function ByteArrayToHexString(ByVal array As Byte()) As String
         Dim sb As New StringBuilder
-        If array Is Nothing OrElse (array IsNot Nothing AndAlso array.Length = 0) Then Return ""
+        If array Is Nothing OrElse array.Length = 0 Then Return ""
         For Each b As Byte In array
             ' "X2" keeps the leading zero, for example {0x0A, 0xFF} gives "0AFF".
             sb.Append(b.ToString("X2"))
